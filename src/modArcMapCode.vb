@@ -239,8 +239,8 @@ Module modArcMapCode
         Dim pixelsPerTile As Integer = 1024
         Dim currentDir As String
 
-        FileIO.FileSystem.CreateDirectory((outputLoc + "\files"))
-        currentDir = (outputLoc + "\files")
+        FileIO.FileSystem.CreateDirectory((outputLoc + System.IO.Path.DirectorySeparatorChar + "files"))
+        currentDir = (outputLoc + System.IO.Path.DirectorySeparatorChar + "files")
         imgList.Clear()
 
         Dim totalH As Integer = 0 : Dim totalW As Integer = 0
@@ -265,16 +265,16 @@ Module modArcMapCode
                 If (totalW + tileW) > totalWidthP Then tileW = totalWidthP - totalW
 
                 Dim img As Bitmap = New Bitmap(tileW, tileH)
-                img.Save((currentDir + "\" + tempStr + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
+                img.Save((currentDir + System.IO.Path.DirectorySeparatorChar + tempStr + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
 
                 ' A world file anchors the top-left pixel, so y is the tile's north edge: curY
                 ' plus the tile height in map units.
-                WorldFile_Write((currentDir + "\" + tempStr + ".jgw"), curX, (curY + (tileH * dy)), dx, dy)
+                WorldFile_Write((currentDir + System.IO.Path.DirectorySeparatorChar + tempStr + ".jgw"), curX, (curY + (tileH * dy)), dx, dy)
                 pString = pString & KML_GetEntry((tempStr + ".jpg"), (curY + (tileH * dy)), curY, (curX + (tileW * dx)), curX) & vbCrLf
 
                 ' Holds the same extents as the KML entry, stored as {path, north, south, east,
                 ' west} for Raster_InsertIntoTiles.
-                imgList.Add(New Object() {(currentDir + "\" + tempStr + ".jpg"), (curY + (tileH * dy)), curY, (curX + (tileW * dx)), curX})
+                imgList.Add(New Object() {(currentDir + System.IO.Path.DirectorySeparatorChar + tempStr + ".jpg"), (curY + (tileH * dy)), curY, (curX + (tileW * dx)), curX})
 
                 curX += (tileW * dx)
                 totalW += tileW
@@ -288,7 +288,7 @@ Module modArcMapCode
             col = 0
         End While
         'KML files are standard text files, can be created with a text editor.
-        KML_Write((outputLoc + "\doc.kml"), outputFileName, pString)
+        KML_Write((outputLoc + System.IO.Path.DirectorySeparatorChar + "doc.kml"), outputFileName, pString)
 
         ' Relies on col keeping the last row's column count; for example, 3 columns by 2 rows
         ' returns 6.
@@ -304,7 +304,7 @@ Module modArcMapCode
         Dim outTempFolder As String
         ' Each run works in its own timestamped folder under TEMP, and both finishing paths delete
         ' it.
-        outTempFolder = Environ("TEMP") & "\" & Format(Now(), "yyyyMMdd_hhmmss")
+        outTempFolder = Environ("TEMP") & System.IO.Path.DirectorySeparatorChar & Format(Now(), "yyyyMMdd_hhmmss")
 
         ' This local list hides the module-level imgList inside this routine, so the rows added
         ' below never reach Raster_InsertIntoTiles. That routine reads the module list, which
@@ -329,12 +329,12 @@ Module modArcMapCode
             End If
             cSize = CDbl(.tbxResolutionCell.Text)
 
-            ' Requires a backslash and a dot in the text, and the extension is always the last
+            ' Requires the path separator ("\" on Windows) and a dot in the text, and the extension is always the last
             ' three characters. Example: "C:\out\map.tif" gives path "C:\out", fileName "map" and
             ' fileExt "tif".
-            path = Microsoft.VisualBasic.Left(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, "\") - 1)
+            path = Microsoft.VisualBasic.Left(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) - 1)
             fileExt = Microsoft.VisualBasic.Right(.tbxOutputPath.Text, 3)
-            fileName = Microsoft.VisualBasic.Mid(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, "\") + 1, InStrRev(.tbxOutputPath.Text, ".") - InStrRev(.tbxOutputPath.Text, "\") - 1)
+            fileName = Microsoft.VisualBasic.Mid(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) + 1, InStrRev(.tbxOutputPath.Text, ".") - InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) - 1)
             If LCase(fileExt) = "kmz" Then
                 outFilename = fileName + ".jpg"
                 ' check to see if the map is in WGS84.. we will be processing in WGS84 so we will reproject if needed
@@ -346,7 +346,7 @@ Module modArcMapCode
 
         ' Overwriting deletes every file in path named fileName.*, so the old world file and aux
         ' files go along with the image.
-        If System.IO.File.Exists(path & "\" & fileName & "." & fileExt) Then
+        If System.IO.File.Exists(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt) Then
             If MsgBox("File """ + fileName + """ already exists at """ + path + """ Would you like to overwrite?", MsgBoxStyle.YesNo, "File Already Exists") = MsgBoxResult.No Then
                 frmExportData.rtbStatus.Clear()
                 Exit Sub
@@ -438,7 +438,7 @@ Module modArcMapCode
             ' imgList must exist before Raster_InsertIntoTiles paints each export into them. dx
             ' and dy are map units per pixel. outputWidth and outputHeight cover the whole tile
             ' grid, not just the view.
-            iTileCount = KMZ_CreateBaseImages(dfExtent.LowerLeft.X, dfExtent.LowerLeft.Y, (totalWidthP / screenX), (totalHeightP / screenY), outputWidth, outputHeight, outTempFolder & "\kmzproc", fileName, frmExportData)
+            iTileCount = KMZ_CreateBaseImages(dfExtent.LowerLeft.X, dfExtent.LowerLeft.Y, (totalWidthP / screenX), (totalHeightP / screenY), outputWidth, outputHeight, outTempFolder & System.IO.Path.DirectorySeparatorChar & "kmzproc", fileName, frmExportData)
         End If
 
         ' Now process each tile
@@ -483,21 +483,21 @@ Module modArcMapCode
                     frmExportData.Status_AddToLog("    Processing column " & xImageCount & ", row " & yImageCount, True, 8)
                     ' ExportActiveView also writes a .jgw world file beside each tile, which the
                     ' mosaic tool uses to place it.
-                    ExportActiveView(pActiveView, envSubset, (outTempFolder + "\export_c" & xImageCount & "_r" & yImageCount & ".jpg"))
+                    ExportActiveView(pActiveView, envSubset, (outTempFolder + System.IO.Path.DirectorySeparatorChar + "export_c" & xImageCount & "_r" & yImageCount & ".jpg"))
 
                     ' If we have to process KMZ file then insert this data into the tiles, otherwise store the list of processed files to 
                     ' later MOSAIC together.
                     If LCase(fileExt) = "kmz" Then
                         ' The pixel size is passed in map units per pixel, the same value handed
                         ' to KMZ_CreateBaseImages as dy.
-                        Raster_InsertIntoTiles((outTempFolder & "\export_c" & xImageCount & "_r" & yImageCount & ".jpg"), envSubset.UpperRight.Y, envSubset.LowerLeft.Y, envSubset.UpperRight.X, envSubset.LowerLeft.X, (totalHeightP / screenY))
+                        Raster_InsertIntoTiles((outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg"), envSubset.UpperRight.Y, envSubset.LowerLeft.Y, envSubset.UpperRight.X, envSubset.LowerLeft.X, (totalHeightP / screenY))
                     Else
-                        imageFilenameList.Add(outTempFolder & "\export_c" & xImageCount & "_r" & yImageCount & ".jpg")
+                        imageFilenameList.Add(outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg")
 
                         ' Pixel offsets on the mosaic canvas. Bitmap y grows downward while rows
                         ' count upward, so row 1 lands at the bottom. Example: 3 rows of 800
                         ' pixels put row 1 at y 1600 and row 3 at y 0.
-                        imgList.Add(New Object() {(outTempFolder & "\export_c" & xImageCount & "_r" & yImageCount & ".jpg"), ((xImageCount - 1) * screenX), ((totalYTiles - yImageCount) * screenY)})
+                        imgList.Add(New Object() {(outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg"), ((xImageCount - 1) * screenX), ((totalYTiles - yImageCount) * screenY)})
                     End If
 
                     ' Moves one tile north. The next column starts again from dfExtent.YMin.
@@ -536,10 +536,10 @@ Module modArcMapCode
 
             ' Option 1 - if KMZ than we will test the KMZ results code
             If LCase(fileExt) = "kmz" Then
-                frmExportData.Status_AddToLog("  Zipping to KMZ file at " & path & "\" & fileName & "." & fileExt, True, 8)
+                frmExportData.Status_AddToLog("  Zipping to KMZ file at " & path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt, True, 8)
                 ' doc.kml refers to tiles as files/<name>, matching the files folder
                 ' KMZ_CreateBaseImages made under kmzproc.
-                Data_Files_Zip(outTempFolder + "\kmzproc", path & "\" & fileName & "." & fileExt)
+                Data_Files_Zip(outTempFolder + System.IO.Path.DirectorySeparatorChar + "kmzproc", path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt)
 
                 ' Delete Temporary files from before
                 frmExportData.Status_AddToLog("  Deleting temporary files from " & outTempFolder, True, 8)
@@ -563,10 +563,10 @@ Module modArcMapCode
             frmExportData.Status_AddToLog("  Deleting temporary files from " & outTempFolder, True, 8)
             ' File.Delete does not throw when a file is missing, so these lines run whether or not
             ' the tools wrote the side files.
-            System.IO.File.Delete(path & "\" & fileName & ".aux.xml")
-            System.IO.File.Delete(path & "\" & fileName & "." & fileExt & ".aux.xml")
-            System.IO.File.Delete(path & "\" & fileName & "." & fileExt & ".xml")
-            System.IO.File.Delete(path & "\" & fileName & ".rrd")
+            System.IO.File.Delete(path & System.IO.Path.DirectorySeparatorChar & fileName & ".aux.xml")
+            System.IO.File.Delete(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt & ".aux.xml")
+            System.IO.File.Delete(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt & ".xml")
+            System.IO.File.Delete(path & System.IO.Path.DirectorySeparatorChar & fileName & ".rrd")
             System.IO.Directory.Delete(outTempFolder, True)
 
             ' Setup some logfile output information
@@ -577,11 +577,11 @@ Module modArcMapCode
             frmExportData.Status_AddToLog("  Number of Tiles:  X-" & totalXTiles & ", Y-" & totalYTiles, True, 8)
             frmExportData.Status_AddToLog("FINISHED PROCESSING - " & Now(), True, 16)
             ' Add composite image to the Map Document
-            If System.IO.File.Exists(path & "\" & fileName & "." & fileExt) Then
+            If System.IO.File.Exists(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt) Then
                 If MsgBox("Would you like to add the mosaiced image to your map?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     Dim pRasterLayer As IRasterLayer
                     pRasterLayer = New RasterLayer
-                    pRasterLayer.CreateFromFilePath(path & "\" & fileName & "." & fileExt)
+                    pRasterLayer.CreateFromFilePath(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt)
                     pMxDoc.FocusMap.AddLayer(pRasterLayer)
                     pMxDoc.ActiveView.Refresh()
                 End If
@@ -683,10 +683,10 @@ ErrHandler:
         ' Zip Process
         ' Create folders
         Dim pDir As String
-        pDir = outputLoc + "\" + Format(Now(), "yyyyMMdd_hhmmss")
-        FileIO.FileSystem.CreateDirectory((pDir + "\files"))
+        pDir = outputLoc + System.IO.Path.DirectorySeparatorChar + Format(Now(), "yyyyMMdd_hhmmss")
+        FileIO.FileSystem.CreateDirectory((pDir + System.IO.Path.DirectorySeparatorChar + "files"))
         Dim currentDir As String
-        currentDir = (pDir + "\files")
+        currentDir = (pDir + System.IO.Path.DirectorySeparatorChar + "files")
 
         ' Begin Processing
         Dim iName As String
@@ -731,8 +731,8 @@ ErrHandler:
                 ' for pixel.
                 gTemp.DrawImage(img, New Rectangle(0, 0, tileW, tileH), totalXRead, totalYRead, tileW, tileH, GraphicsUnit.Pixel)
                 gTemp.Dispose()
-                bmTemp.Save((currentDir + "\" + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
-                WorldFile_Write((currentDir + "\" + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jgw"), curX, curY, dx, dy)
+                bmTemp.Save((currentDir + System.IO.Path.DirectorySeparatorChar + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
+                WorldFile_Write((currentDir + System.IO.Path.DirectorySeparatorChar + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jgw"), curX, curY, dx, dy)
                 pString = pString & KML_GetEntry((iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jpg"), curY, (curY - (tileH * dy)), (curX + (tileW * dx)), curX) & vbCrLf
 
                 curX += (tileW * dx)
@@ -745,8 +745,8 @@ ErrHandler:
             colCount = 0
         End While
 
-        KML_write((pDir + "\doc.kml"), iName, pString)
-        Data_Files_Zip(pDir, (outputLoc + "\" + outputFileName))
+        KML_write((pDir + System.IO.Path.DirectorySeparatorChar + "doc.kml"), iName, pString)
+        Data_Files_Zip(pDir, (outputLoc + System.IO.Path.DirectorySeparatorChar + outputFileName))
         frmStatus.Status_AddToLog("FINISHED PROCESSING KMZ FILE - " & Now(), True, 8)
         frmStatus.Status_AddToLog("  Tile Dimensions (pixels): " & XYdim, True, 8)
         frmStatus.Status_AddToLog("  Number of Tiles:  X-" & colCount & ", Y-" & rowCount + 1, True, 8)
@@ -1098,7 +1098,7 @@ ExitRoutine:
 
         ' Create a Raster Catalog within the GDB
         Dim createRasterCatalog1 As New ESRI.ArcGIS.DataManagementTools.CreateRasterCatalog
-        createRasterCatalog1.out_path = outputFolder & "\" & outputGDBName
+        createRasterCatalog1.out_path = outputFolder & System.IO.Path.DirectorySeparatorChar & outputGDBName
         createRasterCatalog1.out_name = outputRasterName
         ' An unmanaged catalog references the rasters where they sit instead of copying them into
         ' the geodatabase.
