@@ -749,7 +749,7 @@ ErrHandler:
         Data_Files_Zip(pDir, (outputLoc + System.IO.Path.DirectorySeparatorChar + outputFileName))
         frmStatus.Status_AddToLog("FINISHED PROCESSING KMZ FILE - " & Now(), True, 8)
         frmStatus.Status_AddToLog("  Tile Dimensions (pixels): " & XYdim, True, 8)
-        frmStatus.Status_AddToLog("  Number of Tiles:  X-" & colCount & ", Y-" & rowCount + 1, True, 8)
+        frmStatus.Status_AddToLog("  Number of Tiles:  X-" & colCount & ", Y-" & rowCount, True, 8)
 
     End Sub
 

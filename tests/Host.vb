@@ -29,7 +29,7 @@ Friend Module Host
                     g.FillRectangle(brush, (q Mod 2) * 200, (q \ 2) * 150, 200, 150)
                 End Using
             Next
-            image.Save(file, Imaging.ImageFormat.Png)
+            image.Save(file, If(file.EndsWith(".jpg"), Imaging.ImageFormat.Jpeg, Imaging.ImageFormat.Png))
         End Using
         System.IO.File.WriteAllLines(Path.ChangeExtension(file, ".pgw"), {cell, 0, 0, -cell, x + cell / 2, y - cell / 2}.Select(Function(v) v.ToString(Globalization.CultureInfo.InvariantCulture)))
         Return file
@@ -67,8 +67,9 @@ Friend Module Host
     End Sub
 
     ''' <summary>
-    ''' Clicks, in turn, the button of each answer in the next open message box; "STOP" clicks the
-    ''' dialog's Cancel button instead.
+    ''' Clicks, in turn, the button of each answer in the next open message box (OK where the box
+    ''' has no such button, so that an error box fails the test rather than hangs it); "STOP" clicks
+    ''' the dialog's Cancel button instead.
     ''' </summary>
     Friend Sub Answer(ParamArray answers As String())
         Dim pending As New Queue(Of String)(answers)
@@ -83,7 +84,7 @@ Friend Module Host
                     Return
                 End If
                 For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                    box.Controls.OfType(Of Button)().Single(Function(b) b.Text.Replace("&", "") = pending.Peek()).PerformClick()
+                    box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = pending.Peek() OrElse b.Text.Replace("&", "") = "OK").PerformClick()
                     pending.Dequeue()
                     Return
                 Next
