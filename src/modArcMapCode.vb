@@ -389,9 +389,9 @@ Module modArcMapCode
         Dim totalXTiles, totalYTiles As Integer
 
         Debug.Print(totalWidthMU / totalWidthP)
-        totalXTiles = CInt(totalWidthMU / totalWidthP)
+        totalXTiles = Int(totalWidthMU / totalWidthP)
         If totalWidthMU Mod totalWidthP > 0 Then totalXTiles = totalXTiles + 1
-        totalYTiles = CInt(totalHeightMU / totalHeightP)
+        totalYTiles = Int(totalHeightMU / totalHeightP)
         If totalHeightMU Mod totalHeightP > 0 Then totalYTiles = totalYTiles + 1
 
         ' Kept at module level because MosaicRasters uses it as the progress bar maximum.

@@ -52,11 +52,16 @@ Public Class ExportTests
         Dim window = StartArcMap(folder, 32633)
         Dim dialog = OpenDialog(window)
         Dim output = Path.Combine(folder, "out", "map.tif")
-        Export(dialog, "1", output, "Yes", "Yes")
+        Export(dialog, "2", output, "Yes", "Yes")
 
         Dim world = System.IO.File.ReadAllLines(Path.Combine(folder, "out", "map.tfw")).Select(Function(l) CDbl(l)).ToArray()
-        Assert.Equal(1.0, world(0))
-        AssertColour(Quarters(0), ColourAt(output, world(4) - 0.5, world(5) + 0.5, 1, 500100, 5000200))
+        Assert.Equal(2.0, world(0))
+        AssertColour(Quarters(0), ColourAt(output, world(4) - 1, world(5) + 1, 2, 500100, 5000200))
+        ' The 800 x 600 m map fits in one tile of the view's pixel size at 2 m.
+        Dim frame = window.Map.ScreenDisplay.DisplayTransformation.DeviceFrame
+        Using image As New Bitmap(output)
+            Assert.Equal(New Size(frame.right, frame.bottom), image.Size)
+        End Using
         Assert.Contains("Executing: MosaicToNewRaster", dialog.rtbStatus.Text)
         Assert.Empty(Directory.GetDirectories(Path.Combine(folder, "out")))
         Dim layers = window.Map.Layers(Nothing, True)
