@@ -329,9 +329,9 @@ Module modArcMapCode
             End If
             cSize = CDbl(.tbxResolutionCell.Text)
 
-            ' Requires the path separator ("\" on Windows) and a dot in the text, and the extension is always the last
-            ' three characters. Example: "C:\out\map.tif" gives path "C:\out", fileName "map" and
-            ' fileExt "tif".
+            ' Requires the path separator ("\" on Windows) and a dot in the text, and the extension is
+            ' always the last three characters. Example: "C:\out\map.tif" gives path "C:\out", fileName
+            ' "map" and fileExt "tif".
             path = Microsoft.VisualBasic.Left(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) - 1)
             fileExt = Microsoft.VisualBasic.Right(.tbxOutputPath.Text, 3)
             fileName = Microsoft.VisualBasic.Mid(.tbxOutputPath.Text, InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) + 1, InStrRev(.tbxOutputPath.Text, ".") - InStrRev(.tbxOutputPath.Text, System.IO.Path.DirectorySeparatorChar) - 1)

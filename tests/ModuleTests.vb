@@ -7,12 +7,14 @@ Public Class ModuleTests
     Public Sub ConvertImageToKmzCutsTilesFromTheTopLeft()
         Dim folder = NewFolder()
         Dim image = MakeImage(Path.Combine(folder, "map.jpg"), 10, 50, 0.01)
+        ' The module's own world file layout, which WorldFile_Read takes: dy, 0, 0, dx, x, y.
         WorldFile_Write(Path.Combine(folder, "map.jgw"), 10, 50, 0.01, 0.01)
         Dim dialog As New ExportToImage.frmExportData
         KMZ_ConvertImageToKMZ(image, 256, folder, "cut.kmz", dialog)
 
         Using kmz = ZipFile.Read(Path.Combine(folder, "cut.kmz"))
-            Assert.Equal({"doc.kml", "files/map_1_1.jpg", "files/map_1_2.jpg", "files/map_2_1.jpg", "files/map_2_2.jpg"}, kmz.EntryFileNames.Where(Function(n) n.EndsWith("l") OrElse n.EndsWith("g")).OrderBy(Function(n) n))
+            Assert.Contains("doc.kml", kmz.EntryFileNames)
+            Assert.Equal({"files/map_1_1.jpg", "files/map_1_2.jpg", "files/map_2_1.jpg", "files/map_2_2.jpg"}, kmz.EntryFileNames.Where(Function(n) n.EndsWith(".jpg")).OrderBy(Function(n) n))
             kmz.ExtractAll(Path.Combine(folder, "kmz"))
         End Using
         ' map_2_2 starts at pixel (256, 256) of the image, in its south-east quarter.

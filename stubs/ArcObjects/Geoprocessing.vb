@@ -1,5 +1,6 @@
-' Stand-in for ArcGIS Desktop's geoprocessing: a geoprocessor that runs tools on plain files (a file
-' geodatabase is a folder, a raster catalog a list of raster paths) and reports through events.
+' Stand-in for ArcGIS Desktop's geoprocessing and file geodatabases: a geoprocessor that runs tools
+' on plain files (a file geodatabase is a folder, a raster catalog a list of raster paths) and
+' reports through events, and the factory that opens such a geodatabase.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geoprocessing
 
@@ -259,22 +260,5 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
             If Not Directory.Exists(path) Then Throw New DirectoryNotFoundException("Geodatabase " & path & " does not exist.")
             Return New Geodatabase.Workspace(path)
         End Function
-    End Class
-End Namespace
-
-Namespace ESRI.ArcGIS.Desktop.AddIns
-
-    ''' <summary>What the host hands the add-ins it loads: its IApplication.</summary>
-    Public Module AddIn
-        Public Property Hook As Object
-    End Module
-
-    ''' <summary>A toolbar button of an add-in; the host calls Click.</summary>
-    Public MustInherit Class Button
-        Protected MustOverride Sub OnClick()
-
-        Public Sub Click()
-            OnClick()
-        End Sub
     End Class
 End Namespace
