@@ -39,11 +39,16 @@ Public Class ArcMapWindow
         Controls.Add(view)
         Controls.Add(Toolbar)
         AddHandler view.Paint, Sub(sender, e) Map.Draw(e.Graphics, view.ClientRectangle, Map.Extent)
-        AddHandler view.Resize, Sub() Map.ScreenDisplay.DisplayTransformation.DeviceFrame = New tagRECT With {.right = view.ClientSize.Width, .bottom = view.ClientSize.Height}
+        AddHandler view.Resize, Sub() FitDeviceFrame()
         AddHandler Map.Refreshed, Sub() view.Invalidate()
-        Map.ScreenDisplay.DisplayTransformation.DeviceFrame = New tagRECT With {.right = view.ClientSize.Width, .bottom = view.ClientSize.Height}
+        FitDeviceFrame()
         ESRI.ArcGIS.Desktop.AddIns.AddIn.Hook = New ArcMapApplication(Handle.ToInt32(), New MxDocument(Map, Path.GetFileNameWithoutExtension(image) & ".mxd"))
         LoadAddIns()
+    End Sub
+
+    ''' <summary>The map's device frame is the view's pixel size.</summary>
+    Private Sub FitDeviceFrame()
+        Map.ScreenDisplay.DisplayTransformation.DeviceFrame = New tagRECT With {.right = view.ClientSize.Width, .bottom = view.ClientSize.Height}
     End Sub
 
     ''' <summary>Creates each Button of each manifest from the library it names, with its caption.</summary>

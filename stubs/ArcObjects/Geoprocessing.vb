@@ -55,13 +55,18 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
         Friend Sub AddMessage(message As String)
             messages.Add(message)
-            For Each h In handlers.ToList() : h.Raise(Me, New GPMessageEventArgs(message)) : Next
+            Notify(New GPMessageEventArgs(message))
+        End Sub
+
+        ''' <summary>Raises the event of e on every registered handler.</summary>
+        Private Sub Notify(e As EventArgs)
+            For Each h In handlers.ToList() : h.Raise(Me, e) : Next
         End Sub
 
         ''' <summary>Runs the tool; a failing tool adds an error message and throws.</summary>
         Public Function Execute(process As IGPProcess, trackCancel As ITrackCancel) As Object
             messages.Clear()
-            For Each h In handlers.ToList() : h.Raise(Me, New GPPreToolExecuteEventArgs("Executing: " & process.ToolName)) : Next
+            Notify(New GPPreToolExecuteEventArgs("Executing: " & process.ToolName))
             Dim result As String
             Try
                 result = CType(process, GPTool).Run(Me)
@@ -70,7 +75,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
                 Throw New Exception("Failed to execute (" & process.ToolName & ").", ex)
             End Try
             AddMessage("Succeeded " & process.ToolName)
-            For Each h In handlers.ToList() : h.Raise(Me, New GPPostToolExecuteEventArgs(result)) : Next
+            Notify(New GPPostToolExecuteEventArgs(result))
             Return result
         End Function
 
