@@ -266,6 +266,7 @@ Module modArcMapCode
 
                 Dim img As Bitmap = New Bitmap(tileW, tileH)
                 img.Save((currentDir + System.IO.Path.DirectorySeparatorChar + tempStr + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
+                img.Dispose()
 
                 ' A world file anchors the top-left pixel, so y is the tile's north edge: curY
                 ' plus the tile height in map units.
@@ -349,7 +350,7 @@ Module modArcMapCode
         If System.IO.File.Exists(path & System.IO.Path.DirectorySeparatorChar & fileName & "." & fileExt) Then
             If MsgBox("File """ + fileName + """ already exists at """ + path + """ Would you like to overwrite?", MsgBoxStyle.YesNo, "File Already Exists") = MsgBoxResult.No Then
                 frmExportData.rtbStatus.Clear()
-                Exit Sub
+                GoTo ErrHandler
             Else
                 For Each delFile As String In System.IO.Directory.GetFiles(path, (fileName & ".*"))
                     System.IO.File.Delete(delFile)
@@ -417,11 +418,11 @@ Module modArcMapCode
         If numTiles > 1500 Then
             MsgBox("The parameters you've specified would generate " & totalXTiles * totalYTiles & " tiles.  Anything over 1500 tiles will completely cripple ArcMap.  Please choose a lower resolution or a smaller extent and try again.", vbOKOnly, "Too much data to process")
             frmExportData.rtbStatus.Clear()
-            Exit Sub
+            GoTo ErrHandler
         End If
         If MsgBox("This process will create " & numTiles & " individual tiles.  Estimated time to complete is " & timeEstimate & ".  Continue?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
             frmExportData.rtbStatus.Clear()
-            Exit Sub
+            GoTo ErrHandler
         End If
 
         Dim timeA As Double
@@ -478,7 +479,7 @@ Module modArcMapCode
                     'ensure the window update itself; otherwise the progress will malfunction
                     frmExportData.pBar.Increment(1)
                     System.Windows.Forms.Application.DoEvents()
-                    If frmExportData.btnCancel.Tag = "STOP" Then Exit Sub
+                    If frmExportData.btnCancel.Tag = "STOP" Then GoTo ErrHandler
 
                     frmExportData.Status_AddToLog("    Processing column " & xImageCount & ", row " & yImageCount, True, 8)
                     ' ExportActiveView also writes a .jgw world file beside each tile, which the
@@ -588,15 +589,19 @@ Module modArcMapCode
             End If
         End With
 
-' Reached on success as well; Err.Number is 0 then and no message is shown.
+' Reached on success as well; Err.Number is 0 then and no message is shown. A declined prompt
+' and Cancel come here too, so the map gets its spatial reference back and the temporary folder
+' goes.
 ErrHandler:
         If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "ExportActiveView_ToResolution - " & Err.Source)
+        If Not activeSR Is Nothing Then pMxDoc.FocusMap.SpatialReference = activeSR
+        If System.IO.Directory.Exists(outTempFolder) Then System.IO.Directory.Delete(outTempFolder, True)
     End Sub
 
     ''' <summary>
-    ''' Reads the world file whose extension pairs with the image: tif with tfw, jpg with jgw. The
-    ''' ByRef values stay as passed when the image is missing or the world file has fewer than six
-    ''' lines.
+    ''' Reads the world file whose extension pairs with the image: tif with tfw, jpg with jgw. dy
+    ''' comes back positive, north to south. The ByRef values stay as passed when the world file is
+    ''' missing or has fewer than six lines.
     ''' </summary>
     Public Sub WorldFile_Read(ByVal fileName As String, ByRef x As Double, ByRef y As Double, ByRef dx As Decimal, ByRef dy As Decimal)
         Dim fileNameOut As String
@@ -606,7 +611,7 @@ ErrHandler:
             Case Is = "jpg" : fileNameOut = fileNameOut + "jgw"
         End Select
 
-        If System.IO.File.Exists(fileName) = False Then Exit Sub
+        If System.IO.File.Exists(fileNameOut) = False Then Exit Sub
 
         Dim strArray() As String
         strArray = System.IO.File.ReadAllLines(fileNameOut)
@@ -615,17 +620,17 @@ ErrHandler:
 
         x = strArray(4)
         y = strArray(5)
-        dx = strArray(3)
-        dy = strArray(0)
+        dx = strArray(0)
+        dy = -strArray(3)
     End Sub
 
     ''' <summary>
-    ''' Writes six lines in the order dy, 0, 0, dx, x, y. File.AppendText adds to an existing file
-    ''' rather than replacing it.
+    ''' Writes six lines in the order dx, 0, 0, -dy, x, y, with dy given positive. File.AppendText
+    ''' adds to an existing file rather than replacing it.
     ''' </summary>
     Public Sub WorldFile_Write(ByVal theLoc, ByVal x, ByVal y, ByVal dx, ByVal dy)
         Dim pString As String
-        pString = dy & vbCrLf & "0" & vbCrLf & "0" & vbCrLf & dx & vbCrLf & x & vbCrLf & y
+        pString = dx & vbCrLf & "0" & vbCrLf & "0" & vbCrLf & -dy & vbCrLf & x & vbCrLf & y
         Using sw As StreamWriter = File.AppendText(theLoc)
             sw.WriteLine(pString)
             sw.Close()
@@ -696,7 +701,7 @@ ErrHandler:
 
         Dim x As Double = 0 : Dim y As Double = 0
         Dim dx As Decimal = 0 : Dim dy As Decimal = 0
-        ' x, y, dx and dy stay 0 if the image or its world file cannot be read.
+        ' x, y, dx and dy stay 0 if the image has no world file.
         WorldFile_Read(inputImage, x, y, dx, dy)
         Dim img As Bitmap
         img = Bitmap.FromFile(inputImage)
@@ -732,6 +737,7 @@ ErrHandler:
                 gTemp.DrawImage(img, New Rectangle(0, 0, tileW, tileH), totalXRead, totalYRead, tileW, tileH, GraphicsUnit.Pixel)
                 gTemp.Dispose()
                 bmTemp.Save((currentDir + System.IO.Path.DirectorySeparatorChar + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg)
+                bmTemp.Dispose()
                 WorldFile_Write((currentDir + System.IO.Path.DirectorySeparatorChar + iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jgw"), curX, curY, dx, dy)
                 pString = pString & KML_GetEntry((iName + "_" + CStr(rowCount) + "_" + CStr(colCount) + ".jpg"), curY, (curY - (tileH * dy)), (curX + (tileW * dx)), curX) & vbCrLf
 
@@ -744,6 +750,7 @@ ErrHandler:
             If totalYRead >= totalH Then Exit While
             colCount = 0
         End While
+        img.Dispose()
 
         KML_write((pDir + System.IO.Path.DirectorySeparatorChar + "doc.kml"), iName, pString)
         Data_Files_Zip(pDir, (outputLoc + System.IO.Path.DirectorySeparatorChar + outputFileName))
@@ -1218,10 +1225,10 @@ ErrHandler:
     Private Sub OnGPMessage(ByVal sender As Object, ByVal e As GPMessageEventArgs)
         Trace.WriteLine(e.Message)
         frmExportData.Status_AddToLog("  " & e.Message, True, 8)
-        ' Advances the bar once for each message whose first 23 characters match the literal
+        ' Advances the bar once for each message whose first 22 characters match the literal
         ' below, ignoring case. MosaicRasters sets the bar's maximum to numTiles for this.
-        If Len(e.Message) > 23 Then
-            If LCase(Left(e.Message, 23)) = "successfullly mosaicked" Then frmExportData.pBar.Increment(1)
+        If Len(e.Message) > 22 Then
+            If LCase(Left(e.Message, 22)) = "successfully mosaicked" Then frmExportData.pBar.Increment(1)
         End If
     End Sub
 

@@ -12,10 +12,7 @@ Public Class ExportTests
             Assert.Contains("<href>files/map_c1_r1.jpg</href>", New StreamReader(kmz("doc.kml").OpenReader()).ReadToEnd())
             kmz.ExtractAll(Path.Combine(folder, "kmz"))
         End Using
-        Dim tile = Path.Combine(folder, "kmz", "files", "map_c1_r1.jpg")
-        ' The module's world file: cell size, 0, 0, cell size, west, north.
-        Dim world = System.IO.File.ReadAllLines(Path.ChangeExtension(tile, ".jgw")).Select(Function(l) CDbl(l)).ToArray()
-        AssertColour(Quarters(2), ColourAt(tile, world(4), world(5), world(0), 11, 48))
+        AssertColour(Quarters(2), ColourAtWorld(Path.Combine(folder, "kmz", "files", "map_c1_r1.jpg"), 11, 48))
         Assert.Contains("FINISHED PROCESSING", dialog.rtbStatus.Text)
         Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(folder, "temp")))
     End Sub
@@ -35,6 +32,10 @@ Public Class ExportTests
         Export(dialog, "500", output, "No")
         Assert.Equal("old", System.IO.File.ReadAllText(output))
         Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(folder, "temp")))
+        ' A KMZ turns a map in metres to WGS84; declining gives the map its own back.
+        Dim window = StartArcMap(folder, 32633)
+        Export(OpenDialog(window), "2", output, "No")
+        Assert.Equal(32633, window.Map.SpatialReference.FactoryCode)
     End Sub
 
     <Fact>
@@ -44,6 +45,7 @@ Public Class ExportTests
         Export(dialog, "100", Path.Combine(folder, "map.kmz"), "Yes", "STOP")
         Assert.DoesNotContain("Zipping", dialog.rtbStatus.Text)
         Assert.False(System.IO.File.Exists(Path.Combine(folder, "map.kmz")))
+        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(folder, "temp")))
     End Sub
 
     <Fact>

@@ -99,6 +99,12 @@ Friend Module Host
         End Using
     End Function
 
+    ''' <summary>The colour at a map point of a JPEG placed by the .jgw beside it (dx, 0, 0, -dy, west, north).</summary>
+    Friend Function ColourAtWorld(file As String, x As Double, y As Double) As Color
+        Dim world = System.IO.File.ReadAllLines(Path.ChangeExtension(file, ".jgw")).Select(Function(l) CDbl(l)).ToArray()
+        Return ColourAt(file, world(4), world(5), world(0), x, y)
+    End Function
+
     Friend Sub AssertColour(expected As Color, actual As Color)
         Assert.True(Math.Abs(CInt(expected.R) - actual.R) + Math.Abs(CInt(expected.G) - actual.G) + Math.Abs(CInt(expected.B) - actual.B) < 60, "expected " & expected.ToString() & ", got " & actual.ToString())
     End Sub

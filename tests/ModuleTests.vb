@@ -7,8 +7,8 @@ Public Class ModuleTests
     Public Sub ConvertImageToKmzCutsTilesFromTheTopLeft()
         Dim folder = NewFolder()
         Dim image = MakeImage(Path.Combine(folder, "map.jpg"), 10, 50, 0.01)
-        ' The module's own world file layout, which WorldFile_Read takes: dy, 0, 0, dx, x, y.
-        WorldFile_Write(Path.Combine(folder, "map.jgw"), 10, 50, 0.01, 0.01)
+        ' A standard world file (dx, 0, 0, -dy, x, y) under the name WorldFile_Read looks for.
+        System.IO.File.Copy(Path.ChangeExtension(image, ".pgw"), Path.ChangeExtension(image, ".jgw"))
         Dim dialog As New ExportToImage.frmExportData
         KMZ_ConvertImageToKMZ(image, 256, folder, "cut.kmz", dialog)
 
@@ -18,9 +18,13 @@ Public Class ModuleTests
             kmz.ExtractAll(Path.Combine(folder, "kmz"))
         End Using
         ' map_2_2 starts at pixel (256, 256) of the image, in its south-east quarter.
-        AssertColour(Quarters(3), ColourAt(Path.Combine(folder, "kmz", "files", "map_2_2.jpg"), 12.56, 47.44, 0.01, 12.6, 47.4))
+        AssertColour(Quarters(3), ColourAtWorld(Path.Combine(folder, "kmz", "files", "map_2_2.jpg"), 12.6, 47.4))
         Assert.Contains("FINISHED PROCESSING KMZ FILE", dialog.rtbStatus.Text)
         Assert.Contains("Number of Tiles:  X-2, Y-2", dialog.rtbStatus.Text)
+
+        ' An image without a world file is cut all the same (MakeImage's .pgw is not the .jgw read).
+        KMZ_ConvertImageToKMZ(MakeImage(Path.Combine(folder, "bare.jpg"), 10, 50, 0.01), 256, Path.Combine(folder, "bare"), "bare.kmz", dialog)
+        Assert.True(System.IO.File.Exists(Path.Combine(folder, "bare", "bare.kmz")))
     End Sub
 
     <Fact>
@@ -39,7 +43,7 @@ Public Class ModuleTests
         MosaicRasters_VB(rows, 20, 10, 100, 200, 0.5, output, New ExportToImage.frmExportData)
 
         AssertColour(Quarters(1), ColourAt(output, 0, 0, 1, 15, -5))
-        Assert.Equal({"0.5", "0", "0", "0.5", "100", "200"}, System.IO.File.ReadAllLines(Path.Combine(folder, "out.jgw")))
+        Assert.Equal({"0.5", "0", "0", "-0.5", "100", "200"}, System.IO.File.ReadAllLines(Path.Combine(folder, "out.jgw")))
     End Sub
 
     <Fact>

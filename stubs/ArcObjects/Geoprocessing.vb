@@ -204,7 +204,7 @@ Namespace ESRI.ArcGIS.DataManagementTools
                 For i = 0 To inputs.Length - 1
                     g.DrawImageUnscaled(images(i), CInt(Math.Round((extents(i).XMin - all.XMin) / cellX)), CInt(Math.Round((all.YMax - extents(i).YMax) / cellY)))
                     images(i).Dispose()
-                    gp.AddMessage("Mosaicked " & Path.GetFileName(inputs(i)))
+                    gp.AddMessage("Successfully mosaicked " & Path.GetFileName(inputs(i)))
                 Next
                 Dim output = Path.Combine(output_location, raster_dataset_name_with_extension)
                 Carto.RasterFile.Write(output, canvas, all)
