@@ -150,18 +150,18 @@ Module modArcMapCode
         Dim pOverlap As Envelope
         pOverlap = New Envelope
 
-        Dim W2 As Object
-        Dim H2 As Object
+        Dim yTileOut As Object
+        Dim xTileOut As Object
         Dim xImageOut As Object
         Dim yImageOut As Object
 
         Dim srcTile As Bitmap
         Dim gTile As Graphics
         Dim tileOut As Bitmap
-        Dim bm_dest As Bitmap
+        Dim bmExport As Bitmap
         ' The exported image stays open, with its file locked, until the loop over all KMZ tiles
         ' ends.
-        bm_dest = Bitmap.FromFile(imageFileName)
+        bmExport = Bitmap.FromFile(imageFileName)
 
         ' Extract image names for this Tile
         For Each row As Object In imgList
@@ -187,8 +187,8 @@ Module modArcMapCode
                 Debug.Print("w=" & pOverlap.Width & "h=" & pOverlap.Height)
                 ' make a new temporary output image resized with only the source imported into it
                 '    ** NOTE THE DATAFRAME IS ALWAYS IN NORTH UP (SOUTH AT BOTTOM) ORIENTATION
-                H2 = Math.Abs(((pOverlap.UpperLeft.X)) - row(4)) / pSizeMU
-                W2 = Math.Abs(((pOverlap.UpperLeft.Y)) - row(1)) / pSizeMU
+                xTileOut = Math.Abs(((pOverlap.UpperLeft.X)) - row(4)) / pSizeMU
+                yTileOut = Math.Abs(((pOverlap.UpperLeft.Y)) - row(1)) / pSizeMU
                 ' xImageOut and yImageOut locate the same overlap inside the exported image,
                 ' measured from its west (w) and north (n) edges.
                 xImageOut = Math.Abs(((w) - pOverlap.UpperLeft.X)) / pSizeMU
@@ -210,7 +210,7 @@ Module modArcMapCode
                 gTile.DrawImage(srcTile, New Rectangle(0, 0, tileOut.Width, tileOut.Height), 0, 0, srcTile.Width, srcTile.Height, GraphicsUnit.Pixel)
 
                 ' draw the exported image into the existing KMZ tile image
-                gTile.DrawImage(bm_dest, New Rectangle(Math.Round(H2), Math.Round(W2), imgW, imgH), CSng(xImageOut), CSng(Math.Round(yImageOut)), CSng(imgW), CSng(imgH), GraphicsUnit.Pixel)
+                gTile.DrawImage(bmExport, New Rectangle(Math.Round(xTileOut), Math.Round(yTileOut), imgW, imgH), CSng(xImageOut), CSng(Math.Round(yImageOut)), CSng(imgW), CSng(imgH), GraphicsUnit.Pixel)
 
                 ' srcTile must be disposed before tileOut is saved to the same path. A GDI+ image
                 ' loaded with FromFile keeps its file locked, and saving over it while it is open
@@ -224,7 +224,7 @@ Module modArcMapCode
             End With
         Next
 
-        bm_dest.Dispose()
+        bmExport.Dispose()
     End Sub
 
     Public Function KMZ_CreateBaseImages(ByVal x As Double, ByVal y As Double, ByVal dx As Decimal, ByVal dy As Decimal, ByVal totalWidthP As Double, ByVal totalHeightP As Double, ByVal outputLoc As String, ByVal outputFileName As String, frmStatus As frmExportData) As Long
