@@ -376,24 +376,23 @@ Module modArcMapCode
         Dim totalHeightMU As Double
         totalWidthMU = dfExtent.Width
         totalHeightMU = dfExtent.Height
-        Dim totalWidthP, totalHeightP As Double
+        Dim tileWidthMU, tileHeightMU As Double
 
-        ' Despite the P, these are a tile's width and height in map units. They are the view's
-        ' pixel count times the cell size, with the cell size taken as meters and converted to the
-        ' display units. Example: 1000 pixels at 0.5 m per cell is a 500 m wide tile on a map in
-        ' meters.
-        totalWidthP = (screenX * cSize)
-        totalHeightP = (screenY * cSize)
-        totalWidthP = unitConverter.ConvertUnits(totalWidthP, esriUnits.esriMeters, pDT.Units)
-        totalHeightP = unitConverter.ConvertUnits(totalHeightP, esriUnits.esriMeters, pDT.Units)
+        ' A tile's width and height in map units: the view's pixel count times the cell size, with
+        ' the cell size taken as meters and converted to the display units. Example: 1000 pixels at
+        ' 0.5 m per cell is a 500 m wide tile on a map in meters.
+        tileWidthMU = (screenX * cSize)
+        tileHeightMU = (screenY * cSize)
+        tileWidthMU = unitConverter.ConvertUnits(tileWidthMU, esriUnits.esriMeters, pDT.Units)
+        tileHeightMU = unitConverter.ConvertUnits(tileHeightMU, esriUnits.esriMeters, pDT.Units)
 
         Dim totalXTiles, totalYTiles As Integer
 
-        Debug.Print(totalWidthMU / totalWidthP)
-        totalXTiles = Int(totalWidthMU / totalWidthP)
-        If totalWidthMU Mod totalWidthP > 0 Then totalXTiles = totalXTiles + 1
-        totalYTiles = Int(totalHeightMU / totalHeightP)
-        If totalHeightMU Mod totalHeightP > 0 Then totalYTiles = totalYTiles + 1
+        Debug.Print(totalWidthMU / tileWidthMU)
+        totalXTiles = Int(totalWidthMU / tileWidthMU)
+        If totalWidthMU Mod tileWidthMU > 0 Then totalXTiles = totalXTiles + 1
+        totalYTiles = Int(totalHeightMU / tileHeightMU)
+        If totalHeightMU Mod tileHeightMU > 0 Then totalYTiles = totalYTiles + 1
 
         ' Kept at module level because MosaicRasters uses it as the progress bar maximum.
         numTiles = totalXTiles * totalYTiles
@@ -439,23 +438,23 @@ Module modArcMapCode
             ' imgList must exist before Raster_InsertIntoTiles paints each export into them. dx
             ' and dy are map units per pixel. outputWidth and outputHeight cover the whole tile
             ' grid, not just the view.
-            iTileCount = KMZ_CreateBaseImages(dfExtent.LowerLeft.X, dfExtent.LowerLeft.Y, (totalWidthP / screenX), (totalHeightP / screenY), outputWidth, outputHeight, outTempFolder & System.IO.Path.DirectorySeparatorChar & "kmzproc", fileName, frmExportData)
+            iTileCount = KMZ_CreateBaseImages(dfExtent.LowerLeft.X, dfExtent.LowerLeft.Y, (tileWidthMU / screenX), (tileHeightMU / screenY), outputWidth, outputHeight, outTempFolder & System.IO.Path.DirectorySeparatorChar & "kmzproc", fileName, frmExportData)
         End If
 
         ' Now process each tile
-        Dim lastTotalYTiles As Double
+        Dim gridTopY As Double
         Dim envSubset As IEnvelope
         envSubset = New Envelope
         ' The grid starts at the extent's lower-left corner and uses full-size tiles, so the top
         ' row and east column can reach past the extent.
         envSubset.XMin = dfExtent.XMin
-        envSubset.XMax = envSubset.XMin + totalWidthP
+        envSubset.XMax = envSubset.XMin + tileWidthMU
         envSubset.YMin = dfExtent.YMin
-        envSubset.YMax = envSubset.YMin + totalHeightP
+        envSubset.YMax = envSubset.YMin + tileHeightMU
 
         Dim startX As Double
         startX = envSubset.UpperLeft.X
-        lastTotalYTiles = envSubset.UpperLeft.Y
+        gridTopY = envSubset.UpperLeft.Y
 
         frmExportData.Status_AddToLog("  Start processing " & numTiles & " tiles.", True, 8)
 
@@ -471,8 +470,8 @@ Module modArcMapCode
             For xImageCount As Integer = 1 To totalXTiles
                 For yImageCount As Integer = 1 To totalYTiles
 
-                    If .YMax > lastTotalYTiles Then
-                        lastTotalYTiles = .YMax
+                    If .YMax > gridTopY Then
+                        gridTopY = .YMax
                     End If
 
                     ' Get next Tile to process
@@ -491,7 +490,7 @@ Module modArcMapCode
                     If LCase(fileExt) = "kmz" Then
                         ' The pixel size is passed in map units per pixel, the same value handed
                         ' to KMZ_CreateBaseImages as dy.
-                        Raster_InsertIntoTiles((outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg"), envSubset.UpperRight.Y, envSubset.LowerLeft.Y, envSubset.UpperRight.X, envSubset.LowerLeft.X, (totalHeightP / screenY))
+                        Raster_InsertIntoTiles((outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg"), envSubset.UpperRight.Y, envSubset.LowerLeft.Y, envSubset.UpperRight.X, envSubset.LowerLeft.X, (tileHeightMU / screenY))
                     Else
                         imageFilenameList.Add(outTempFolder & System.IO.Path.DirectorySeparatorChar & "export_c" & xImageCount & "_r" & yImageCount & ".jpg")
 
@@ -503,13 +502,13 @@ Module modArcMapCode
 
                     ' Moves one tile north. The next column starts again from dfExtent.YMin.
                     .YMin = .YMax
-                    .YMax = .YMin + totalHeightP
+                    .YMax = .YMin + tileHeightMU
                 Next
 
                 .XMin = .XMax
-                .XMax = .XMin + totalWidthP
+                .XMax = .XMin + tileWidthMU
                 .YMin = dfExtent.YMin
-                .YMax = .YMin + totalHeightP
+                .YMax = .YMin + tileHeightMU
                 Dim pMap As ESRI.ArcGIS.Carto.IMap
                 Dim pLayers As IEnumLayer
                 Dim pLayer As ILayer
@@ -574,7 +573,7 @@ Module modArcMapCode
             frmExportData.Status_AddToLog("  Output Resolution: " & cSize, True, 8)
             frmExportData.Status_AddToLog("  Data Frame Dimensions (map units):  X-" & totalWidthMU & ", Y-" & totalHeightMU, True, 8)
             frmExportData.Status_AddToLog("  Data Frame Dimensions (pixels):  X-" & screenX & ", Y-" & screenY, True, 8)
-            frmExportData.Status_AddToLog("  Tile Dimensions (map units):  X-" & totalWidthP & ", Y-" & totalHeightP, True, 8)
+            frmExportData.Status_AddToLog("  Tile Dimensions (map units):  X-" & tileWidthMU & ", Y-" & tileHeightMU, True, 8)
             frmExportData.Status_AddToLog("  Number of Tiles:  X-" & totalXTiles & ", Y-" & totalYTiles, True, 8)
             frmExportData.Status_AddToLog("FINISHED PROCESSING - " & Now(), True, 16)
             ' Add composite image to the Map Document
