@@ -751,7 +751,7 @@ ErrHandler:
         End While
         img.Dispose()
 
-        KML_write((pDir + System.IO.Path.DirectorySeparatorChar + "doc.kml"), iName, pString)
+        KML_Write((pDir + System.IO.Path.DirectorySeparatorChar + "doc.kml"), iName, pString)
         Data_Files_Zip(pDir, (outputLoc + System.IO.Path.DirectorySeparatorChar + outputFileName))
         frmStatus.Status_AddToLog("FINISHED PROCESSING KMZ FILE - " & Now(), True, 8)
         frmStatus.Status_AddToLog("  Tile Dimensions (pixels): " & XYdim, True, 8)
@@ -824,7 +824,7 @@ ErrHandler:
         Dim hdcOld As Long
         Dim lPrevQual As Long
         Dim lDeviceRes As Long
-        Dim dx As Long
+        Dim screenWidth As Long
         Dim lOutResolution As Long
         Dim aExtent As ESRI.ArcGIS.Geometry.IEnvelope
         Dim status As String
@@ -877,7 +877,7 @@ ErrHandler:
         lDeviceRes = GetDeviceCaps(hDC, 88) ' 88 = Logical xpixels/inch in X
         ReleaseDC(IntPtr.Zero, hDC)
 
-        dx = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Size.Width
+        screenWidth = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Size.Width
         ' Output DPI equals the screen DPI, so the scale factor below is 1 and each export has the
         ' view's pixel size. Any other value would resize the tiles the caller's grid assumes.
         lOutResolution = lDeviceRes
