@@ -592,7 +592,7 @@ Module modArcMapCode
 ' and Cancel come here too, so the map gets its spatial reference back and the temporary folder
 ' goes.
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "ExportActiveView_ToResolution - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "ExportActiveView_ToResolution - " & Err.Source)
         If Not activeSR Is Nothing Then pMxDoc.FocusMap.SpatialReference = activeSR
         If System.IO.Directory.Exists(outTempFolder) Then System.IO.Directory.Delete(outTempFolder, True)
     End Sub
@@ -996,7 +996,7 @@ ErrHandler:
 
 ' Reached on success too; Err.Number is 0 then.
 ErrorHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "ExportActiveView - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "ExportActiveView - " & Err.Source)
     End Sub
 
     ''' <summary>
@@ -1047,7 +1047,7 @@ ExitRoutine:
         pOutputRasterSettings = Nothing
         pMapFrame = Nothing
         pAvOriginal = Nothing
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "SetOutputQuality - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "SetOutputQuality - " & Err.Source)
     End Sub
 
     ''' <summary>
@@ -1088,7 +1088,7 @@ ExitRoutine:
         pPageLayout = Nothing
         pDisp = Nothing
         pElement = Nothing
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "GetGraphicsExtent - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "GetGraphicsExtent - " & Err.Source)
     End Function
 
     Public Function CreateUnmanagedRasterCatalog(outputFolder As String, outputGDBName As String, outputRasterName As String) As Boolean
@@ -1117,7 +1117,7 @@ ExitRoutine:
         Return True
 
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "CreateUnmanagedRasterCatalog - " & Err.Source) : Return False
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "CreateUnmanagedRasterCatalog - " & Err.Source) : Return False
     End Function
 
     Public Function Workspace_AddToRasterCatalog(ByVal inputFolder As String, ByVal rasterCatalogPath As String) As Boolean
@@ -1138,7 +1138,7 @@ ErrHandler:
         Return True
 
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "Workspace_AddToRasterCatalog - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "Workspace_AddToRasterCatalog - " & Err.Source)
         Return False
     End Function
 
@@ -1157,7 +1157,7 @@ ErrHandler:
         workspace1 = Nothing
 
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "OpenRasterGDBWorkspace - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "OpenRasterGDBWorkspace - " & Err.Source)
     End Function
 
     Public Function GetArcGISInstallFolder() As String
@@ -1281,7 +1281,7 @@ ErrHandler:
         src = Nothing : bm_dest.Dispose() : bm_dest = Nothing
         g.Dispose() : g = Nothing
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "MosaicRasters_VB - " & Err.Source)
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "MosaicRasters_VB - " & Err.Source)
         Return ""
     End Function
 
@@ -1342,7 +1342,7 @@ ErrHandler:
 
         Return outputTemp
 ErrHandler:
-        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, 16, "MosaicRasters - " & Err.Source) : Return ""
+        If Err.Number <> 0 Then MsgBox("Error #" & Err.Number & ":  " & Err.Description, MsgBoxStyle.Critical, "MosaicRasters - " & Err.Source) : Return ""
     End Function
 
     Public Sub CreateFileGeodatabase(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor, ByVal outputFolder As String, ByVal outFGDB As String)
